@@ -207,6 +207,17 @@ Module MOTORS
     ' With the port closed, the buffer stays zeroed and this returns 0.
     Return CByte(response(5))
   End Function
+  '------------------------------------------------------------------ Test_MotorID_Reply
+  ''' <summary>
+  ''' Motor and register set by Form_Options. The fast thread runs this and touches no form, so
+  ''' the window shows TestMotorID_LastReply (0 when nothing answered).
+  ''' </summary>
+  Friend TestMotorID As Int32 = 1
+  Friend TestMotorID_Register As Int32 = 3
+  Friend TestMotorID_LastReply As Int32 = 0
+  Friend Sub Test_MotorID_Reply()
+    TestMotorID_LastReply = MOTORS_ReadSingleByte(TestMotorID, TestMotorID_Register)
+  End Sub
   '------------------------------------------------------------------ MOTORS_IntegerToParamsArray
   Private Sub IntegerToParamsArray(value As Int32, NumBytes As Int32, ByRef params() As Byte, index As Int32, address As Byte)
     Select Case NumBytes
