@@ -76,7 +76,7 @@ Public Class Form1
             lbl_Connection.Text = "Connected"
             lbl_Connection.ForeColor = Color.DarkGreen
         ElseIf ConnectionEnabled Then
-            lbl_Connection.Text = "Not connected: the port did not open"
+            lbl_Connection.Text = "Port did not open"
             lbl_Connection.ForeColor = Color.Red
         Else
             lbl_Connection.Text = "Not connected"

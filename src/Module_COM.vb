@@ -30,7 +30,11 @@ Module Module_COM
         ComPort.DataBits = 8
         ComPort.Parity = Parity.None
         ComPort.StopBits = StopBits.One
-        ComPort.ReceivedBytesThreshold = 1
+        ' 1 is also the default; Mono's setter throws NotImplementedException, so it is skipped there.
+        Try
+            ComPort.ReceivedBytesThreshold = 1
+        Catch ex As NotImplementedException
+        End Try
         ' Write or Read throws TimeoutException after 100 ms.
         ComPort.WriteTimeout = 100
         ComPort.ReadTimeout = 100
