@@ -157,7 +157,8 @@ Module MOTORS
     Dim params(0 + C + 12) As Byte
     params(0) = ADDR
     IntegerToParamsArray(SerialNumber, C, params, 0, 0) ' ID = serial number
-    ' The password must be at most 12 characters with codes 0–255, or this throws. Shorter
+    ' The password must be at most 12 characters, or this throws; a code above 255 keeps its low
+    ' byte (integer checks are off for the whole project). Shorter
     ' passwords leave trailing zeros.
     For i = 0 To password.Length - 1 : params(5 + i) = CByte(AscW(password(i))) : Next
     WriteAndRead(&HFE, &H3, params, Nothing, False)
@@ -188,7 +189,7 @@ Module MOTORS
   End Sub
   '------------------------------------------------------------------ MOTORS_Broadcast_SingleByte
   Friend Sub MOTORS_BroadcastSingleByte(address As Int32, value As Int32)
-    ' Only the low byte of value is sent: 300 sends 44. Address must be 0–255 or CByte throws.
+    ' Only the low byte of value is sent: 300 sends 44. Address keeps its low byte too.
     Dim scratch(0 + 1) As Byte
     scratch(0) = CByte(address)
     IntegerToParamsArray(value, 1, scratch, 0, CByte(address))
