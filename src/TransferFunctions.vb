@@ -151,6 +151,8 @@ Module TransferFunctions
     Next
 
     ' ----------------- read list of commands
+    ' A sync range left by the previous build must not reject this build's S lines.
+    SyncLineEncountered()
     TransferData_List.Clear()
     TransferDataAccumulator.Clear()
     Dim s As String
