@@ -93,6 +93,8 @@ Module OpenCloseApps
       proc = procs(i)
       If proc.Id = Process.GetCurrentProcess.Id Then Continue For
 
+      ' A process that exited since the list was taken throws when asked its name; it is passed.
+      Try
       For Each k As KeyValuePair(Of String, Int32) In OpenedProcessesList
         Dim appProcessName As String = System.IO.Path.GetFileNameWithoutExtension(k.Key)
         If proc.ProcessName.ToLower <> appProcessName.ToLower Then Continue For
@@ -104,6 +106,8 @@ Module OpenCloseApps
           Exit For
         End If
       Next
+      Catch
+      End Try
 
     Next
 
@@ -113,6 +117,8 @@ Module OpenCloseApps
       proc = procs(i)
       If proc.Id = Process.GetCurrentProcess.Id Then Continue For
 
+      ' A process that exited since the list was taken throws when asked its name; it is passed.
+      Try
       For Each k As KeyValuePair(Of String, Int32) In OpenedProcessesList
         Dim appProcessName As String = System.IO.Path.GetFileNameWithoutExtension(k.Key)
         If proc.ProcessName.ToLower <> appProcessName.ToLower Then Continue For
@@ -127,6 +133,8 @@ Module OpenCloseApps
           End If
         End If
       Next
+      Catch
+      End Try
     Next
   End Sub
 

@@ -10,4 +10,4 @@ socat pty,raw,echo=0,link=/tmp/dallevo_test_A pty,raw,echo=0,link=/tmp/dallevo_t
 trap 'kill $SOCAT' EXIT
 for i in $(seq 50); do [ -e /tmp/dallevo_test_A ] && [ -e /tmp/dallevo_test_B ] && break; sleep 0.1; done
 cd tests/DalleVo.Tests/bin/Debug/net48
-xvfb-run -a env LD_PRELOAD="$OLDPWD/stubs/ptyserial.so" MONO_IOMAP=all mono xunit.console.exe DalleVo.Tests.dll
+timeout 900 xvfb-run -a env LD_PRELOAD="$OLDPWD/stubs/ptyserial.so" MONO_IOMAP=all mono xunit.console.exe DalleVo.Tests.dll
