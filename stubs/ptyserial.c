@@ -4,6 +4,9 @@
  * speeds outside the termios table through TIOCGSERIAL/TIOCSSERIAL. A pseudo-terminal refuses
  * those with ENOTTY. This shim answers them as done when the real call fails with ENOTTY, and
  * passes every other call on, so DalleVo can talk to the motor stand-in over a socat pty pair.
+ * On a pty, flushing the output queue (DiscardOutBuffer before each packet) would drop packets
+ * that socat has not yet carried over, where a wire would already have sent them; the shim keeps
+ * them, and flushes only input.
  * Build: gcc -shared -fPIC -o ptyserial.so ptyserial.c -ldl
  */
 #define _GNU_SOURCE
@@ -12,6 +15,7 @@
 #include <stdarg.h>
 #include <string.h>
 #include <sys/ioctl.h>
+#include <termios.h>
 #include <linux/serial.h>
 
 int ioctl(int fd, unsigned long request, ...)
@@ -37,4 +41,14 @@ int ioctl(int fd, unsigned long request, ...)
         return 0;
     }
     return r;
+}
+
+int tcflush(int fd, int queue)
+{
+    static int (*real_tcflush)(int, int);
+    if (!real_tcflush)
+        real_tcflush = (int (*)(int, int))dlsym(RTLD_NEXT, "tcflush");
+    if (queue == TCOFLUSH)
+        return 0;
+    return real_tcflush(fd, queue);
 }

@@ -15,6 +15,13 @@ Friend Module Harness
         End Get
     End Property
 
+    Friend ReadOnly Property Options As Global.DalleVo.Form_Options
+        Get
+            Global.DalleVo.My.MyProject.Forms.Form_Options.Show()
+            Return Global.DalleVo.My.MyProject.Forms.Form_Options
+        End Get
+    End Property
+
     ''' <summary>Types the script into Form1's editor, which rebuilds the transfer list.</summary>
     Friend Sub Script(ParamArray lines() As String)
         Form1.RTB.Text = String.Join(vbLf, lines)
@@ -23,6 +30,8 @@ Friend Module Harness
     ''' <summary>Opens the program's port on one end of the pair and empties the motor's end.</summary>
     Friend Sub Connect(Optional ByVal lines() As String = Nothing)
         FastTimer_Stop()
+        ' The tests run ReadWriteRegisters on their own thread, as the fast thread would.
+        StopThreadFlag = False
         FastTimer_Calls_MotorID_Reply = False
         Script(If(lines, {}))
         COM_Open("/tmp/dallevo_test_A", 1000000)
@@ -71,6 +80,15 @@ Friend Module Harness
                             Next
                             Return got
                         End Function)
+    End Function
+
+    ''' <summary>Lets the window's events run until condition holds, for at most 4 s.</summary>
+    Friend Function Pump(ByVal condition As Func(Of Boolean)) As Boolean
+        Dim t As Stopwatch = Stopwatch.StartNew
+        While Not condition() And t.ElapsedMilliseconds < 4000
+            Application.DoEvents() : Thread.Sleep(20)
+        End While
+        Return condition()
     End Function
 
     ''' <summary>Runs action while another thread closes the program's message boxes; gives their count.</summary>

@@ -1,14 +1,6 @@
 ''' <summary>Jobs of the main window: start, boxes, connection, statistics, commands, enable slot, Tools.</summary>
 Public Class WindowTests
 
-    Private Shared Function Pump(ByVal condition As Func(Of Boolean)) As Boolean
-        Dim t As Stopwatch = Stopwatch.StartNew
-        While Not condition() And t.ElapsedMilliseconds < 4000
-            Application.DoEvents() : Thread.Sleep(20)
-        End While
-        Return condition()
-    End Function
-
     Private Shared Sub Reopen()
         Form1.Close()
         Form1.Show()
