@@ -7,6 +7,7 @@ cd "$(dirname "$0")"
 for p in src stubs/MotorStandIn stubs/SlotsStandIn; do dotnet build "$p" -nologo -v q > /dev/null; done
 gcc -shared -fPIC -o stubs/ptyserial.so stubs/ptyserial.c -ldl
 PORT=/tmp/dallevo_port MOTORS=/tmp/dallevo_motors LOG=/tmp/dallevo_motors.log
+rm -f $PORT $MOTORS
 socat pty,raw,echo=0,link=$PORT pty,raw,echo=0,link=$MOTORS & SOCAT=$!
 trap 'kill $STANDIN $SOCAT 2> /dev/null' EXIT
 for i in $(seq 50); do [ -e $PORT ] && [ -e $MOTORS ] && break; sleep 0.1; done

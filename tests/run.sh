@@ -6,6 +6,7 @@ cd "$(dirname "$0")/.."
 dotnet build tests/DalleVo.Tests -nologo -v q
 dotnet build stubs/SlotsStandIn -nologo -v q
 gcc -shared -fPIC -o stubs/ptyserial.so stubs/ptyserial.c -ldl
+rm -f /tmp/dallevo_test_A /tmp/dallevo_test_B
 socat pty,raw,echo=0,link=/tmp/dallevo_test_A pty,raw,echo=0,link=/tmp/dallevo_test_B & SOCAT=$!
 trap 'kill $SOCAT' EXIT
 for i in $(seq 50); do [ -e /tmp/dallevo_test_A ] && [ -e /tmp/dallevo_test_B ] && break; sleep 0.1; done
