@@ -76,6 +76,7 @@ Module TransferFunctions
     ActualSection = 0
     DisableReturnPackets = False
     ReDim StepsPerUnits_Send(255)
+    ReDim StepsPerUnits_Receive(255)
     ReDim CurrentMultipliers(255)
     SlotToEnable = -1
     SlotForFPS = -1

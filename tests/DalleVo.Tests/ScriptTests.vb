@@ -35,6 +35,9 @@ Public Class ScriptTests
         Assert.Equal({"SlotToSerial 1 2 30 2 CW 0", "SerialToSlot 2 2 36 2 F01 0", "SerialToBuffer 0 3 0 50  0",
                       "BufferToSlot 3 3 36 2 M 0", "BufferToSlot 4 3 40 1  0", "ImmediateToSerial -1 2 30 2  90",
                       "ImmediateToSerial -1 3 30 4 C 11.375", "Action 0 0 0 0  0", "Sync 0 0 0 0  0"}, Listed())
+        ' Settings come from the script alone: a line taken out takes its setting with it.
+        Script("end")
+        Assert.Equal({0F, 0F}, {TransferFunctions.StepsPerUnits_Send(3), TransferFunctions.StepsPerUnits_Receive(3)})
     End Sub
 
     <Fact>
