@@ -3,9 +3,6 @@ Public Class Form_Options
     '----- Load and close
     Private Sub Form_Options_Load(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load
         num_PageWritingTimeMS.Value = PageWritingTimeMS
-        For Each b As Integer In MOTORS.BaudRates
-            cmb_NewBaudrate.Items.Add(b.ToString)
-        Next
         chk_TestIDReply.Checked = FastTimer_Calls_MotorID_Reply
         Timer1.Start()
     End Sub
@@ -76,6 +73,14 @@ Public Class Form_Options
     End Sub
 
     '----- Baud rate
+    Private Sub cmb_NewBaudrate_DropDown(ByVal sender As Object, ByVal e As EventArgs) Handles cmb_NewBaudrate.DropDown
+        ' Filled when opened: the script's baudrates may have changed since this window was shown.
+        cmb_NewBaudrate.Items.Clear()
+        For Each b As Integer In MOTORS.BaudRates
+            cmb_NewBaudrate.Items.Add(b.ToString)
+        Next
+    End Sub
+
     Private Sub btn_BroadcastBaudrate_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btn_BroadcastBaudrate.Click
         ' Form1's speed box must not reopen the port while the rates are being tried.
         Dim tmp As Boolean = EventsAreEnabled : EventsAreEnabled = False
