@@ -17,6 +17,7 @@ Module MotorStandIn
     Private Motors As New List(Of Motor)
     Private IDRegister As Integer = 3
     Private Port As IO.FileStream
+    Private PortOut As IO.FileStream
     ' The raw sequence FirmwareUpload writes before the loader's first frame.
     Private ReadOnly LoaderStart() As Byte = {40, 211, 77, 142, 17, 192, 229, 115, 16, 10, 198, 118, 172, 78, 159, 132}
 
@@ -27,7 +28,9 @@ Module MotorStandIn
             Console.WriteLine("usage: MotorStandIn [--idregister N] PATH ID [ID ...]")
             Return 1
         End If
-        Port = New IO.FileStream(args(i), IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite, 1)
+        ' Two streams: under Mono a ReadWrite stream sends the bytes it has read in front of its next write.
+        Port = New IO.FileStream(args(i), IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite, 1)
+        PortOut = New IO.FileStream(args(i), IO.FileMode.Open, IO.FileAccess.Write, IO.FileShare.ReadWrite, 1)
         For Each a As String In args.Skip(i + 1)
             Dim m As New Motor
             m.Registers(IDRegister) = CByte(a)
@@ -129,8 +132,8 @@ Module MotorStandIn
         packet.AddRange(data)
         Dim sum As Integer = packet.Skip(2).Sum(Function(x) CInt(x))
         packet.Add(CByte((Not sum) And &HFF))
-        Port.Write(packet.ToArray, 0, packet.Count)
-        Port.Flush()
+        PortOut.Write(packet.ToArray, 0, packet.Count)
+        PortOut.Flush()
     End Sub
 
     '----- Firmware loader: frames CODE TRANSACT [PAYLOAD] CHECKSUM, until set and go
