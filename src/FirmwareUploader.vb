@@ -160,6 +160,7 @@ Module FirmwareUploader
         'save the firmware in a large array
         Dim reader As IO.StreamReader
         Dim MaxSubAddress As Integer = 0
+        Dim ProgressMax As Integer = 0
         F_row = 0
         ' Covers linear addresses 0 to 0x1FFFF, which is two 64 KiB segments.
         ReDim F_content(128 * 1024 - 1)
@@ -173,6 +174,7 @@ Module FirmwareUploader
 
         reader = IO.File.OpenText(filepath)
         ' Reading stops at the first bad line, and then nothing is sent.
+        Try
         Do While Not reader.EndOfStream And Not CheckSumERROR
             Dim the_line As String = reader.ReadLine()
             Dim line_length As Integer
@@ -189,8 +191,10 @@ Module FirmwareUploader
                     ' E.g. "0100" gives 256.
                     Dim address_total_2bytes As UInt16 = address_byte_1 * 256 + address_byte_2
                     MaxSubAddress = address_total_2bytes
-                    ' The progress maximum follows the address of the latest record read.
-                    Form_Options.SetProgressBarMinMax(MaxSubAddress + (F_row * 65536))   'for progress report
+                    ' The progress maximum follows the highest record address read, so the EOF
+                    ' record at address 0 does not lower it.
+                    ProgressMax = Math.Max(ProgressMax, MaxSubAddress + (F_row * 65536))
+                    Form_Options.SetProgressBarMinMax(ProgressMax)   'for progress report
                     Dim type As Byte = bton(the_main.Substring(6, 2))
                     Dim ckSumNum As Byte = bytes_to_read + address_byte_1 + address_byte_2 + type
 
@@ -246,8 +250,12 @@ Module FirmwareUploader
                 CheckSumERROR = True
             End If
         Loop
-
-        reader.Close()
+        Catch
+            ' A line shorter than its byte count says, or an address past the image, is bad too.
+            CheckSumERROR = True
+        Finally
+            reader.Close()
+        End Try
 
         ' Only a file with every record valid is uploaded.
         If CheckSumERROR = False Then

@@ -81,8 +81,8 @@ Module MOTORS
     Dim c As Byte = TransferFunctions.TransferDataAccumulator(0).NumBytes
     For Each T As TransferFunctions.TransferData In TransferFunctions.TransferDataAccumulator
       ' A sync write carries one address and one size for all devices. If any entry differs,
-      ' nothing is sent and the queue is not cleared.
-      If ADDR <> T.Address Or c <> T.NumBytes Then Exit Sub
+      ' nothing is sent and the queue is dropped, so later syncs start from an empty queue.
+      If ADDR <> T.Address Or c <> T.NumBytes Then TransferFunctions.TransferDataAccumulator.Clear() : Exit Sub
     Next
     Dim Ptr As Int32 = 0
     ' 2 header bytes plus (c+1) per device. Three devices with c=2 give 2+3*3 = 11 bytes.

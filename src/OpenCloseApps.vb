@@ -21,6 +21,8 @@ Module OpenCloseApps
         p.StartInfo.FileName = k
         p.StartInfo.UseShellExecute = False
         p.Start()
+        ' Releases only this Process object; the application keeps running.
+        p.Dispose()
       End If
     Next
 
@@ -211,6 +213,8 @@ Module OpenCloseApps
     If Not My.Computer.FileSystem.FileExists(fname) Then Exit Sub
     Dim pr As Process
     pr = System.Diagnostics.Process.Start(fname)
+    ' Nothing when a running instance took the file; there is then no process to wait for.
+    If pr Is Nothing Then Exit Sub
     ' Blocks the calling thread with no timeout until the process exits.
     Do
       Threading.Thread.Sleep(100)

@@ -370,8 +370,11 @@ Module TransferFunctions
       StopThreadFlag = True
       FastTimerThread.Join(10)
       Try
-        ' DoEvents keeps the UI message loop running while waiting for the worker to finish.
-        While FastTimerThread.IsAlive
+        ' DoEvents keeps the UI message loop running while waiting up to about 5 s for the worker
+        ' to finish.
+        Dim Waited As Integer = 0
+        While FastTimerThread.IsAlive And Waited < 500
+          Waited += 1
           Threading.Thread.Sleep(10)
           Application.DoEvents()
         End While

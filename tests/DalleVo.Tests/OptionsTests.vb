@@ -110,6 +110,9 @@ Public Class OptionsTests
         HexFile({&H2000, 0}.Concat(sig).ToArray)
         IO.File.AppendAllText(FirmwareFilePathAndName, ":0100000001FF" & vbLf)
         FirmwareUpload()
+        HexFile({&H2000, 0}.Concat(sig).ToArray)
+        IO.File.AppendAllText(FirmwareFilePathAndName, ":10003000E0E7" & vbLf)
+        FirmwareUpload()
         Assert.True(Quiet())
     End Sub
 

@@ -133,7 +133,11 @@ Public Class TransferTests
         WriteSlot(3, 5)
         ReadWriteRegisters()
         Assert.True(Quiet())
-        Assert.Equal(2, TransferDataAccumulator.Count)
+        Assert.Empty(TransferDataAccumulator)
+        WriteSlot(3, 6)
+        m = Motor(1)
+        ReadWriteRegisters()
+        Assert.Equal({Pk(&HFE, &H83, 8, 1, 4, 6)}, m.Result)
     End Sub
 
 End Class
