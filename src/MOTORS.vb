@@ -101,7 +101,7 @@ Module MOTORS
       End With
     Next
     WriteAndRead(&HFE, &H83, d, Nothing, False)
-    ' Cleared only after the packet has been written.
+    ' When the entries match, cleared only after the packet has been written.
     TransferFunctions.TransferDataAccumulator.Clear()
   End Sub
 
