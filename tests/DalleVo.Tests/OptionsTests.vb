@@ -1,7 +1,7 @@
-''' <summary>Jobs of the Options window, through its buttons, and the HEX reader's rules.</summary>
+''' <summary>The Options window, through its buttons, and the HEX reader's rules.</summary>
 Public Class OptionsTests
 
-    ' Job 15: three broadcast writes, then the new ID is read back; a wrong answer shows the error.
+    ' Three broadcast writes, then the new ID is read back; a wrong answer shows the error.
     <Fact>
     Public Sub SetID_WritesIDAndChecksReadBack()
         Connect()
@@ -14,7 +14,6 @@ Public Class OptionsTests
         m.Wait()
     End Sub
 
-    ' Job 16
     <Fact>
     Public Sub SerialNumber_BroadcastsNumberAndPassword()
         Connect()
@@ -24,7 +23,6 @@ Public Class OptionsTests
         Assert.Equal({Pk(&HFE, 3, 180, &H40, &HE2, 1, 0, 97, 98, 99, 0, 0, 0, 0, 0, 0, 0, 0, 0)}, m.Result)
     End Sub
 
-    ' Job 17
     <Fact>
     Public Sub ResetMicro_Broadcasts()
         Connect()
@@ -33,7 +31,6 @@ Public Class OptionsTests
         Assert.Equal({Pk(&HFE, 3, &H97, 253)}, m.Result)
     End Sub
 
-    ' Job 18
     <Fact>
     Public Sub WriteProtect_OnAndOff()
         Connect()
@@ -43,7 +40,7 @@ Public Class OptionsTests
         Assert.Equal({Pk(&HFE, 3, &H96, 1), Pk(&HFE, 3, &H96, 0)}, m.Result)
     End Sub
 
-    ' Job 19: the new rate's index goes out at every other rate, then Form1 goes on at the new rate.
+    ' The new rate's index goes out at every other rate, then Form1 goes on at the new rate.
     <Fact>
     Public Sub BroadcastBaudrate_ThenGoesOnAtNewRate()
         Connect({"baudrates ""1m 115200""", "baudrateregister 19"})
@@ -82,7 +79,7 @@ Public Class OptionsTests
         Return Frame({CByte(2), transact}.Concat(BitConverter.GetBytes(address)).Concat(data).Concat(Enumerable.Repeat(CByte(255), 256 - data.Length)).ToArray)
     End Function
 
-    ' Job 20: start sequence, firm type, erase, each written page once in address order, set and go.
+    ' Start sequence, firm type, erase, each written page once in address order, set and go.
     <Fact>
     Public Sub FirmwareUpload_SendsPagesOnceInOrder()
         Connect()
@@ -116,7 +113,7 @@ Public Class OptionsTests
         Assert.True(Quiet())
     End Sub
 
-    ' Job 21: the fast thread asks the motor for its ID register; the window shows the answer.
+    ' The fast thread asks the motor for its ID register; the window shows the answer.
     <Fact>
     Public Sub TestIDReply_ShowsMotorsAnswer()
         Connect()

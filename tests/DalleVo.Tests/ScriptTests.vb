@@ -1,5 +1,5 @@
 
-''' <summary>Job 4 and the rules of the script's lines (TransferFunctions, Module_RichTextBox).</summary>
+''' <summary>The script's transfer list and the rules of its lines (TransferFunctions, Module_RichTextBox).</summary>
 Public Class ScriptTests
 
     ''' <summary>The transfer list as "type slot device address bytes options value" lines.</summary>
@@ -12,7 +12,7 @@ Public Class ScriptTests
         Return got
     End Function
 
-    ' Job 4: every line kind and setting of a script typed into Form1's RTB.
+    ' Every line kind and setting of a script typed into Form1's RTB.
     <Fact>
     Public Sub Script_BuildsTransferListAndSettings()
         Script("baudrates ""1m 500k 115200""", "baudrateregister 19", "looptimemillisec 5",
@@ -66,7 +66,7 @@ Public Class ScriptTests
         Assert.Empty(MOTORS.BaudRates)
         Script("baudrates ""9600 10m""")
         Assert.Equal({9600, 10000000}, MOTORS.BaudRates)
-        ' Job 12: the selector slot picks the live section; without one, every section is loaded.
+        ' The selector slot picks the live section; without one, every section is loaded.
         Dim lines() As String = {"slot 1 to dxp1 2 30-2", "section 1", "slot 2 to dxp1 2 32-2", "section 2", "slot 3 to dxp1 2 34-2"}
         Script(lines)
         Assert.Equal(3, Listed.Count)

@@ -1,7 +1,7 @@
-''' <summary>Jobs 5 to 9 and the rules of the register exchange, through the port to the test's motor.</summary>
+''' <summary>Slot and motor transfers and the rules of the register exchange, through the port to the test's motor.</summary>
 Public Class TransferTests
 
-    ' Job 5: a moved slot is written; W sends a reg write; S only queues it for a sync write.
+    ' A moved slot is written; W sends a reg write; S only queues it for a sync write.
     <Fact>
     Public Sub SlotToSerial_WritesRegWritesAndQueues()
         Connect({"slot 1 to dxp1 2 30-2", "slot 2 to dxp1 3 30-2 W", "slot 3 to dxp1 4 8-1 S"})
@@ -52,7 +52,7 @@ Public Class TransferTests
         Assert.Equal(0, MOTORS.ReceivedPackets)
     End Sub
 
-    ' Job 6: a register read lands in its slot.
+    ' A register read lands in its slot.
     <Fact>
     Public Sub SerialToSlot_ReadsRegisterIntoSlot()
         Connect({"dxp1 2 36-2 to slot 2"})
@@ -62,7 +62,7 @@ Public Class TransferTests
         Assert.Equal(300.0F, ReadSlot(2))
     End Sub
 
-    ' Job 7: one block read, parts decoded from it.
+    ' One block read, parts decoded from it.
     <Fact>
     Public Sub Buffer_ReadsBlockOnceAndDecodesParts()
         Connect({"dxp1 3 10-6 to buffer", "buffer 10-2 to slot 3", "buffer 12-4 to slot 4", "buffer 13-1 to slot 5"})
@@ -96,7 +96,7 @@ Public Class TransferTests
         Next
     End Sub
 
-    ' Job 8: an immediate value is written once until the list is rebuilt.
+    ' An immediate value is written once until the list is rebuilt.
     <Fact>
     Public Sub Immediate_WrittenOncePerListBuild()
         Dim lines() As String = {"12 to dxp1 2 40-2 M"}
@@ -112,7 +112,7 @@ Public Class TransferTests
         m.Wait()
     End Sub
 
-    ' Job 9: sync sends the queued writes in one SYNC WRITE; action broadcasts ACTION.
+    ' Sync sends the queued writes in one SYNC WRITE; action broadcasts ACTION.
     <Fact>
     Public Sub SyncAndAction_Broadcast()
         Connect({"slot 3 to dxp1 4 8-1 S", "slot 4 to dxp1 5 8-1 S", "sync to dxp1", "action to dxp1"})

@@ -1,4 +1,4 @@
-''' <summary>Jobs of the main window: start, boxes, connection, statistics, commands, enable slot, Tools.</summary>
+''' <summary>The main window: start, boxes, connection, statistics, commands, enable slot, Tools.</summary>
 Public Class WindowTests
 
     Private Shared Sub Reopen()
@@ -7,7 +7,7 @@ Public Class WindowTests
         Application.DoEvents()
     End Sub
 
-    ' Jobs 1 and 2: Load resets the multi-turn values and fills the boxes; the last run comes back.
+    ' Load resets the multi-turn values and fills the boxes; the last run comes back.
     <Fact>
     Public Sub Start_FillsBoxesAndRestoresLastRun()
         IO.File.Delete(IO.Path.Combine(Application.StartupPath, "DalleVo_LastRun.txt"))
@@ -26,7 +26,7 @@ Public Class WindowTests
         Form1.Close()
     End Sub
 
-    ' Job 3: connect opens the port and starts the fast thread; a bad port shows; a new port reopens.
+    ' Connect opens the port and starts the fast thread; a bad port shows; a new port reopens.
     <Fact>
     Public Sub Connect_OpensStartsAndCloses()
         Connect({"slot 1 to dxp1 2 30-2"})
@@ -48,7 +48,7 @@ Public Class WindowTests
         Assert.True(Quiet())
     End Sub
 
-    ' Job 10 and 13: the window's timer shows FPS and writes it to its slot; a slot switches the connection.
+    ' The window's timer shows FPS and writes it to its slot; a slot switches the connection.
     <Fact>
     Public Sub Timer_WritesFpsAndFollowsEnableSlot()
         Form1.Show()
@@ -67,7 +67,7 @@ Public Class WindowTests
         Form1.Close()
     End Sub
 
-    ' Job 11: the text commands of the command slot, on the fast thread and on the window.
+    ' The text commands of the command slot, on the fast thread and on the window.
     <Fact>
     Public Sub TextCommands_RunAndClearTheSlot()
         Script("commands from slot 21")
@@ -100,7 +100,7 @@ Public Class WindowTests
         Assert.Equal("", ReadString(21))
     End Sub
 
-    ' Job 14: the Tools menu opens the suite's programs under the program's folder and closes them.
+    ' The Tools menu opens the suite's programs under the program's folder and closes them.
     <Fact>
     Public Sub ToolsMenu_OpensAndClosesSuitePrograms()
         Dim dir As String = IO.Path.Combine(Application.StartupPath, "suite")
