@@ -30,7 +30,7 @@ Module MOTORS
   ''' </summary>
   Friend SentPackets As Integer
   Friend ReceivedPackets As Integer
-  '------------------------------------------------------------------ MOTORS_Immediate_To_WriteBuffer
+  '------------------------------------------------------------------ MOTORS_SlotToSerial
   Friend Sub MOTORS_SlotToSerial(Tdata As TransferFunctions.TransferData)
     ' Option S queues the transfer for MOTORS_SyncCommand instead of sending it now.
     If Tdata.Options.Contains("S") Then
@@ -69,7 +69,7 @@ Module MOTORS
     Dim params(-1) As Byte
     WriteAndRead(&HFE, &H5, params, Nothing, False)
   End Sub
-  '------------------------------------------------------------------ immediate_to_sync
+  '------------------------------------------------------------------ MOTORS_AccumulateCommand
   Private Sub AccumulateCommand(Tdata As TransferFunctions.TransferData)
     TransferFunctions.TransferDataAccumulator.Add(Tdata)
   End Sub
@@ -190,10 +190,10 @@ Module MOTORS
   '------------------------------------------------------------------ MOTORS_Broadcast_SingleByte
   Friend Sub MOTORS_BroadcastSingleByte(address As Int32, value As Int32)
     ' Only the low byte of value is sent: 300 sends 44. Address keeps its low byte too.
-    Dim scratch(0 + 1) As Byte
-    scratch(0) = CByte(address)
-    IntegerToParamsArray(value, 1, scratch, 0, CByte(address))
-    WriteAndRead(&HFE, &H3, scratch, Nothing, False)
+    Dim params(0 + 1) As Byte
+    params(0) = CByte(address)
+    IntegerToParamsArray(value, 1, params, 0, CByte(address))
+    WriteAndRead(&HFE, &H3, params, Nothing, False)
   End Sub
   '------------------------------------------------------------------ MOTORS_read_SingleByte
   Friend Function MOTORS_ReadSingleByte(device As Int32, address As Int32) As Byte
@@ -206,7 +206,7 @@ Module MOTORS
     WriteAndRead(CByte(device), &H2, params, response, True)
 
     ' With the port closed, the buffer stays zeroed and this returns 0.
-    Return CByte(response(5))
+    Return response(5)
   End Function
   '------------------------------------------------------------------ Test_MotorID_Reply
   ''' <summary>
@@ -268,7 +268,7 @@ Module MOTORS
       For i = 0 To .NumBytes - 1
         ' Keeps the register bytes at their own addresses so MOTORS_BufferToSlot can decode them
         ' later. Address+NumBytes must not exceed 257.
-        Buffer(.Address + i) = CByte(response(5 + i))
+        Buffer(.Address + i) = response(5 + i)
       Next
     End With
   End Sub
@@ -468,7 +468,7 @@ Module MOTORS
     COM_Read(response, 0, response.Length)
 
   End Sub
-  '------------------------------------------------------------------ MOTORS_TestCrc
+  '------------------------------------------------------------------ MOTORS_TestPacketChecksum
   Private Function TestPacketChecksum(packet() As Byte) As Boolean
     ' The caller's buffer size must equal the reply length, or the checksum position is wrong.
     If packet(packet.Length - 1) = Checksum(packet) Then
