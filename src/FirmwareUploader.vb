@@ -12,7 +12,7 @@ Module FirmwareUploader
     Friend PageWritingTimeMS_Default As Integer = 16
 
     ' hex string to byte
-    Private Function bton(ByVal s As String) As Byte
+    Private Function HexToByte(ByVal s As String) As Byte
         ' Only the first two characters are used, high digit first. A non-hex character counts as
         ' 0, e.g. "3F" gives 3*16+15 = 63.
         Dim Number As Byte
@@ -23,7 +23,7 @@ Module FirmwareUploader
         Dim S2 As String = s.Substring(1, 1)
 
         If S2 >= "0" And S2 <= "9" Then
-            Digit2 = CByte(Val(S2)) - CByte(Val("0"))
+            Digit2 = CByte(Val(S2))
         ElseIf S2 >= "A" And S2 <= "F" Then
             Digit2 = CByte(Asc(S2)) - CByte(Asc("A")) + 10
         ElseIf S2 >= "a" And S2 <= "f" Then
@@ -33,7 +33,7 @@ Module FirmwareUploader
         End If
 
         If S1 >= "0" And S1 <= "9" Then
-            Digit1 = CByte(Val(S1)) - CByte(Val("0"))
+            Digit1 = CByte(Val(S1))
         ElseIf S1 >= "A" And S1 <= "F" Then
             Digit1 = CByte(Asc(S1)) - CByte(Asc("A")) + 10
         ElseIf S1 >= "a" And S1 <= "f" Then
@@ -148,10 +148,8 @@ Module FirmwareUploader
         If COM_IsOpened() = False Then Exit Sub
         Form_Options.TextBox1.Text = ""
 
-        Dim filepath As String = FirmwareFilePathAndName
-
         Dim F_content() As Short
-        Dim F_row As Integer
+        Dim F_segment As Integer
         Dim CheckSumERROR As Boolean = False
         Dim resetCheck As Short
         Dim deviceaddress As Short
@@ -159,9 +157,9 @@ Module FirmwareUploader
 
         'save the firmware in a large array
         Dim reader As IO.StreamReader
-        Dim MaxSubAddress As Integer = 0
+        Dim RecordAddress As Integer = 0
         Dim ProgressMax As Integer = 0
-        F_row = 0
+        F_segment = 0
         ' Covers linear addresses 0 to 0x1FFFF, which is two 64 KiB segments.
         ReDim F_content(128 * 1024 - 1)
         Dim Transact As Byte = 0
@@ -172,30 +170,27 @@ Module FirmwareUploader
         Next
 
 
-        reader = IO.File.OpenText(filepath)
+        reader = IO.File.OpenText(FirmwareFilePathAndName)
         ' Reading stops at the first bad line, and then nothing is sent.
         Try
         Do While Not reader.EndOfStream And Not CheckSumERROR
             Dim the_line As String = reader.ReadLine()
-            Dim line_length As Integer
-            line_length = the_line.Length
 
             ' 11 characters is the shortest record: a colon plus count, address, type and checksum
             ' (1+2+4+2+2). Blank lines count as errors.
-            If line_length >= 11 Then 'check colon of hex format 
+            If the_line.Length >= 11 Then 'check colon of hex format 
                 If the_line.Substring(0, 1) = ":" Then
-                    Dim the_main As String = the_line.Substring(1)
-                    Dim bytes_to_read As Byte = bton(the_main.Substring(0, 2))
-                    Dim address_byte_1 As Byte = bton(the_main.Substring(2, 2))
-                    Dim address_byte_2 As Byte = bton(the_main.Substring(4, 2))
+                    Dim the_record As String = the_line.Substring(1)
+                    Dim bytes_to_read As Byte = HexToByte(the_record.Substring(0, 2))
+                    Dim address_byte_1 As Byte = HexToByte(the_record.Substring(2, 2))
+                    Dim address_byte_2 As Byte = HexToByte(the_record.Substring(4, 2))
                     ' E.g. "0100" gives 256.
-                    Dim address_total_2bytes As UInt16 = address_byte_1 * 256 + address_byte_2
-                    MaxSubAddress = address_total_2bytes
+                    RecordAddress = address_byte_1 * 256 + address_byte_2
                     ' The progress maximum follows the highest record address read, so the EOF
                     ' record at address 0 does not lower it.
-                    ProgressMax = Math.Max(ProgressMax, MaxSubAddress + (F_row * 65536))
+                    ProgressMax = Math.Max(ProgressMax, RecordAddress + (F_segment * 65536))
                     Form_Options.SetProgressBarMinMax(ProgressMax)   'for progress report
-                    Dim type As Byte = bton(the_main.Substring(6, 2))
+                    Dim type As Byte = HexToByte(the_record.Substring(6, 2))
                     Dim ckSumNum As Byte = bytes_to_read + address_byte_1 + address_byte_2 + type
 
                     ' Types other than 0, 1 and 4 are skipped without a checksum check.
@@ -203,15 +198,15 @@ Module FirmwareUploader
                         ' The extended linear address sets the segment, e.g. ":020000040001F9"
                         ' places later data from 0x10000.
                         Case 4
-                            Dim address_highB1 As Byte = bton(the_main.Substring(8, 2))
-                            Dim address_highB2 As Byte = bton(the_main.Substring(10, 2))
+                            Dim address_highB1 As Byte = HexToByte(the_record.Substring(8, 2))
+                            Dim address_highB2 As Byte = HexToByte(the_record.Substring(10, 2))
                             Dim address_high As UInt16 = address_highB1 * 256 + address_highB2
-                            Dim ck As Byte = bton(the_main.Substring(12, 2))
+                            Dim ck As Byte = HexToByte(the_record.Substring(12, 2))
                             ckSumNum = ckSumNum + address_highB1 + address_highB2
                             ' A record is valid when all its bytes plus the checksum sum to 0 in
                             ' the low 8 bits.
                             If ((ckSumNum + ck) And &HFF) = 0 Then
-                                F_row = address_high
+                                F_segment = address_high
                             Else
                                 CheckSumERROR = True
                             End If
@@ -219,14 +214,14 @@ Module FirmwareUploader
                         Case 0
                             Dim i As Byte
                             For i = 0 To bytes_to_read - 1        ' reading cycle
-                                Dim byteI As Byte = bton(the_main.Substring(8 + (i * 2), 2))
+                                Dim byteI As Byte = HexToByte(the_record.Substring(8 + (i * 2), 2))
                                 ' Absolute address = segment * 65536 + record address + offset.
-                                F_content(F_row * 65536 + MaxSubAddress + i) = byteI
+                                F_content(F_segment * 65536 + RecordAddress + i) = byteI
                                 ckSumNum = ckSumNum + byteI
                             Next
                             ' After the loop i equals the byte count, so the checksum follows the
                             ' data.
-                            Dim ck As Byte = bton(the_main.Substring(8 + (i * 2), 2))       ' load cksum used from cksum string
+                            Dim ck As Byte = HexToByte(the_record.Substring(8 + (i * 2), 2))       ' load cksum used from cksum string
                             If ((ckSumNum + ck) And &HFF) = 0 Then
                                 ' CheckSUM ok
                             Else                                                                                        ' if no == boom
@@ -235,7 +230,7 @@ Module FirmwareUploader
 
                         ' End-of-file record. Lines after it are still parsed.
                         Case 1
-                            Dim ck As Byte = bton(the_main.Substring(8, 2))
+                            Dim ck As Byte = HexToByte(the_record.Substring(8, 2))
                             If ((ckSumNum + ck) And &HFF) = 0 Then
                                 ' CheckSUM ok
                             Else
@@ -259,33 +254,30 @@ Module FirmwareUploader
 
         ' Only a file with every record valid is uploaded.
         If CheckSumERROR = False Then
-            ' Only its length (16) is used, to step past the signature.
-            Dim ascii() As Byte = {90, 227, 134, 180, 223, 158, 252, 221, 187, 126, 61, 18, 199, 37, 222, 154}
-            ' The same signature as Short, so it can be matched against the Short image.
-            Dim FFWord() As Short = {90, 227, 134, 180, 223, 158, 252, 221, 187, 126, 61, 18, 199, 37, 222, 154}
+            ' The signature as Short, so it can be matched against the Short image.
+            Dim Signature() As Short = {90, 227, 134, 180, 223, 158, 252, 221, 187, 126, 61, 18, 199, 37, 222, 154}
             ' Written raw before the first command, with no frame or checksum.
-            Dim ascii1() As Byte = {40, 211, 77, 142, 17, 192, 229, 115, 16, 10, 198, 118, 172, 78, 159, 132}
-            Dim FFWord1() As Short = {40, 211, 77, 142, 17, 192, 229, 115, 16, 10, 198, 118, 172, 78, 159, 132}
+            Dim StartSequence() As Byte = {40, 211, 77, 142, 17, 192, 229, 115, 16, 10, 198, 118, 172, 78, 159, 132}
 
             ' The signature search skips the first 0x2000 bytes, so idx is relative to 0x2000.
             Dim aRange(F_content.Length - &H2000 - 1) As Short
             Array.Copy(F_content, &H2000, aRange, 0, aRange.Length)
             Dim idx As Integer
-            idx = FindSubArray(aRange, FFWord)
+            idx = FindSubArray(aRange, Signature)
 
             ' Without the signature, nothing is sent to the board.
             If idx <> -1 Then
                 ' The three bytes right after the 16-byte signature.
-                devicetype = aRange(idx + ascii.Length)
-                deviceaddress = aRange(idx + ascii.Length + 1)
-                resetCheck = aRange(idx + ascii.Length + 2)
+                devicetype = aRange(idx + Signature.Length)
+                deviceaddress = aRange(idx + Signature.Length + 1)
+                resetCheck = aRange(idx + Signature.Length + 2)
 
                 ' search address of first data and start with the search of last writing
-                Dim BookData(255) As Short
+                Dim PageData(255) As Short
                 Dim DataWrote As Integer = 0
                 Dim byteI As Integer = 0
 
-                COM_Write(ascii1, 0, 16)
+                COM_Write(StartSequence, 0, StartSequence.Length)
 
 
                 ' Order is firm type, erase, pages in ascending address, then set-and-go. The
@@ -303,8 +295,8 @@ Module FirmwareUploader
                         Dim starting_address As Integer = byteI - byteI Mod 256 ' calculate the right address of the first data
                         ' The image length is a multiple of 256, so a full page is always in
                         ' range.
-                        Array.Copy(F_content, starting_address, BookData, 0, 256)              ' copy 256 bytes to write
-                        Send256Bytes(Transact, BookData, starting_address)  ' send first 256 bytes of data , transact is followed by 256 bytes of data
+                        Array.Copy(F_content, starting_address, PageData, 0, 256)              ' copy 256 bytes to write
+                        Send256Bytes(Transact, PageData, starting_address)  ' send first 256 bytes of data , transact is followed by 256 bytes of data
                         Transact += 1
                         ' Jumping to the next boundary sends each page at most once.
                         byteI = starting_address + 256                  ' start looking for first data at next block address
