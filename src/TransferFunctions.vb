@@ -58,7 +58,7 @@ Module TransferFunctions
       Me.NumBytes = NumBytes
       ' Sentinel far below any real slot value, so the first SlotToSerial pass always sends, since
       ' the difference exceeds 0.0001.
-      Me.OldValue = -2147483648.0F
+      Me.OldValue = Int32.MinValue
       Me.Options = Options
       Me.ImmediateValue = ImmediateValue
     End Sub
@@ -103,15 +103,15 @@ Module TransferFunctions
           Select Case Ls(0)
             Case "stepsperunit", "stepsperdegree", "stepspermm"
               If IsNumeric(Ls(1)) And IsNumeric(Ls(2)) Then
-                Dim NN As Integer = StringToInt32(Ls(1))
+                Dim Motor As Integer = StringToInt32(Ls(1))
                 ' Motor 0..253 sets one entry, 254 sets all of 0..253, and any other number is
                 ' ignored.
-                If NN >= 0 And NN < 254 Then
+                If Motor >= 0 And Motor < 254 Then
                   ' The three-token form uses one factor for both directions; the four-token form
                   ' gives separate send and receive factors.
-                  StepsPerUnits_Send(NN) = CSng(Val(Ls(2)))
-                  StepsPerUnits_Receive(NN) = StepsPerUnits_Send(NN)
-                ElseIf NN = 254 Then
+                  StepsPerUnits_Send(Motor) = CSng(Val(Ls(2)))
+                  StepsPerUnits_Receive(Motor) = StepsPerUnits_Send(Motor)
+                ElseIf Motor = 254 Then
                   For i As Integer = 0 To 253
                     StepsPerUnits_Send(i) = CSng(Val(Ls(2)))
                     StepsPerUnits_Receive(i) = StepsPerUnits_Send(i)
@@ -120,10 +120,10 @@ Module TransferFunctions
               End If
             Case "milliampereperunit"
               If IsNumeric(Ls(1)) And IsNumeric(Ls(2)) Then
-                Dim NN As Integer = StringToInt32(Ls(1))
-                If NN >= 0 And NN < 254 Then
-                  CurrentMultipliers(NN) = CSng(Val(Ls(2)))
-                ElseIf NN = 254 Then
+                Dim Motor As Integer = StringToInt32(Ls(1))
+                If Motor >= 0 And Motor < 254 Then
+                  CurrentMultipliers(Motor) = CSng(Val(Ls(2)))
+                ElseIf Motor = 254 Then
                   For i As Integer = 0 To 253
                     CurrentMultipliers(i) = CSng(Val(Ls(2)))
                   Next i
@@ -134,11 +134,11 @@ Module TransferFunctions
           Select Case Ls(0)
             Case "stepsperunit", "stepsperdegree", "stepspermm"
               If IsNumeric(Ls(1)) And IsNumeric(Ls(2)) And IsNumeric(Ls(3)) Then
-                Dim NN As Integer = StringToInt32(Ls(1))
-                If NN >= 0 And NN < 254 Then
-                  StepsPerUnits_Send(NN) = CSng(Val(Ls(2)))
-                  StepsPerUnits_Receive(NN) = CSng(Val(Ls(3)))
-                ElseIf NN = 254 Then
+                Dim Motor As Integer = StringToInt32(Ls(1))
+                If Motor >= 0 And Motor < 254 Then
+                  StepsPerUnits_Send(Motor) = CSng(Val(Ls(2)))
+                  StepsPerUnits_Receive(Motor) = CSng(Val(Ls(3)))
+                ElseIf Motor = 254 Then
                   For i As Integer = 0 To 253
                     StepsPerUnits_Send(i) = CSng(Val(Ls(2)))
                     StepsPerUnits_Receive(i) = CSng(Val(Ls(3)))
@@ -156,10 +156,8 @@ Module TransferFunctions
     SyncLineEncountered()
     TransferData_List.Clear()
     TransferDataAccumulator.Clear()
-    Dim s As String
     For Each st In la
-      s = st
-      s = ReplaceMultipleSpacesAndTabAndTrim(s).ToLower
+      Dim s As String = ReplaceMultipleSpacesAndTabAndTrim(st).ToLower
       Form1.RTB.RemoveComments(s)
       Dim Lt() As String = s.Split(" "c)
 
@@ -417,12 +415,12 @@ Module TransferFunctions
     Select Case Ls(0)
       Case "calibrate"
         If Ls.Length = 5 AndAlso Ls(1) = "motor" AndAlso Ls(3) = "to" Then
-          Dim NN As Integer = StringToInt32(Ls(2))
+          Dim Motor As Integer = StringToInt32(Ls(2))
           Dim Value As Single = StringToSingle(Ls(4))
           ' Offset is target minus current position; e.g. position 12.5 calibrated to 0 gives
           ' -12.5. Motor 0 and numbers outside 1..255 are ignored, but the command is still
           ' cleared.
-          If NN > 0 And NN < 256 Then Calibrations(NN) = Value - Positions(NN)
+          If Motor > 0 And Motor < 256 Then Calibrations(Motor) = Value - Positions(Motor)
           ResetTextCommand()
         Else
           ErrorMessage(s) : ResetTextCommand()
