@@ -189,7 +189,6 @@ Module FirmwareUploader
                     ' The progress maximum follows the highest record address read, so the EOF
                     ' record at address 0 does not lower it.
                     ProgressMax = Math.Max(ProgressMax, RecordAddress + (F_segment * 65536))
-                    Form_Options.SetProgressBarMinMax(ProgressMax)   'for progress report
                     Dim type As Byte = HexToByte(the_record.Substring(6, 2))
                     Dim ckSumNum As Byte = bytes_to_read + address_byte_1 + address_byte_2 + type
 
@@ -251,6 +250,7 @@ Module FirmwareUploader
         Finally
             reader.Close()
         End Try
+        Form_Options.SetProgressBarMinMax(ProgressMax)   'for progress report
 
         ' Only a file with every record valid is uploaded.
         If CheckSumERROR = False Then
